@@ -63,8 +63,9 @@ Namespace Global.System.ServiceProcess
         ''' </summary>
         Public Sub [Stop]()
             If ReadStatus() = ServiceControllerStatus.Stopped Then Throw New InvalidOperationException("Service " & ServiceName & " is not running")
-            kill(ProcessId(), 15)
-            IO.File.WriteAllText(Definition & ".pid", ProcessId() & vbLf & "stopping")
+            Dim Pid As Integer = ProcessId()
+            kill(Pid, 15)
+            IO.File.WriteAllText(Definition & ".pid", Pid & vbLf & "stopping")
         End Sub
 
         ' The recorded process id, or 0 when none is recorded
@@ -75,8 +76,9 @@ Namespace Global.System.ServiceProcess
 
         ' Stopped when the recorded process is gone or a zombie, StopPending after a Stop while it lives
         Private Function ReadStatus() As ServiceControllerStatus
-            Dim ProcStat As String = "/proc/" & ProcessId() & "/stat"
-            If ProcessId() = 0 OrElse Not IO.File.Exists(ProcStat) Then Return ServiceControllerStatus.Stopped
+            Dim Pid As Integer = ProcessId()
+            Dim ProcStat As String = "/proc/" & Pid & "/stat"
+            If Pid = 0 OrElse Not IO.File.Exists(ProcStat) Then Return ServiceControllerStatus.Stopped
             ' The state letter follows the command name in parentheses
             Dim State As String = IO.File.ReadAllText(ProcStat)
             If "ZX".Contains(State.Substring(State.LastIndexOf(")"c) + 2, 1)) Then Return ServiceControllerStatus.Stopped
