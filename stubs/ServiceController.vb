@@ -63,26 +63,22 @@ Namespace Global.System.ServiceProcess
         ''' </summary>
         Public Sub [Stop]()
             If ReadStatus() = ServiceControllerStatus.Stopped Then Throw New InvalidOperationException("Service " & ServiceName & " is not running")
-            Dim Pid As Integer = ProcessId()
+            Dim Pid As Integer = CInt(IO.File.ReadAllLines(Definition & ".pid")(0))
             kill(Pid, 15)
             IO.File.WriteAllText(Definition & ".pid", Pid & vbLf & "stopping")
         End Sub
 
-        ' The recorded process id, or 0 when none is recorded
-        Private Function ProcessId() As Integer
-            If Not IO.File.Exists(Definition & ".pid") Then Return 0
-            Return CInt(IO.File.ReadAllLines(Definition & ".pid")(0))
-        End Function
-
-        ' Stopped when the recorded process is gone or a zombie, StopPending after a Stop while it lives
+        ' Stopped when no process is recorded, or it is gone or a zombie; StopPending after a Stop
+        ' while it lives. The record is the process id, then "stopping" once a Stop was sent.
         Private Function ReadStatus() As ServiceControllerStatus
-            Dim Pid As Integer = ProcessId()
-            Dim ProcStat As String = "/proc/" & Pid & "/stat"
-            If Pid = 0 OrElse Not IO.File.Exists(ProcStat) Then Return ServiceControllerStatus.Stopped
+            If Not IO.File.Exists(Definition & ".pid") Then Return ServiceControllerStatus.Stopped
+            Dim Record() As String = IO.File.ReadAllLines(Definition & ".pid")
+            Dim ProcStat As String = "/proc/" & Record(0) & "/stat"
+            If Not IO.File.Exists(ProcStat) Then Return ServiceControllerStatus.Stopped
             ' The state letter follows the command name in parentheses
             Dim State As String = IO.File.ReadAllText(ProcStat)
             If "ZX".Contains(State.Substring(State.LastIndexOf(")"c) + 2, 1)) Then Return ServiceControllerStatus.Stopped
-            If IO.File.ReadAllText(Definition & ".pid").Contains("stopping") Then Return ServiceControllerStatus.StopPending
+            If Record.Length > 1 Then Return ServiceControllerStatus.StopPending
             Return ServiceControllerStatus.Running
         End Function
 
