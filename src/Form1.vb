@@ -7,7 +7,7 @@ Public Class Form1
 
 
     ''' <summary>
-    ''' Replaced on every Start/Stop click. The disabled button is what keeps a second worker from
+    ''' Replaced on every Start/Stop click. The disabled buttons are what keep a second worker from
     ''' being created.
     ''' </summary>
     Dim WorkerThread As Threading.Thread = Nothing
@@ -27,8 +27,12 @@ Public Class Form1
         ' Make a delegate for our refresh routine
         Dim Refreshme As New delRefreshControls(AddressOf doRefreshControls)
 
-        ' Refresh our controls
-        Me.BeginInvoke(Refreshme, DontEnable)
+        Try
+            ' Refresh our controls
+            Me.BeginInvoke(Refreshme, DontEnable)
+        Catch ex As InvalidOperationException
+            ' The form was closed while the worker ran, so there is nothing left to refresh.
+        End Try
 
     End Sub
 
@@ -130,6 +134,9 @@ Public Class Form1
             ' Make a stop worker thread.
             WorkerThread = New Threading.Thread(AddressOf StopWorker)
             cmdStartStop.BackColor = Drawing.Color.FromKnownColor(Drawing.KnownColor.Control)
+            ' Restart would work on the same service while it stops, so it waits too.
+            cmdRestart.BackColor = Drawing.Color.FromKnownColor(Drawing.KnownColor.Control)
+            cmdRestart.Enabled = False
         End If
 
 

@@ -130,7 +130,19 @@ Public Class Form1Tests
         StartService()
         ShowFormAndWait()
         Button("cmdStartStop").PerformClick()
+        ' Restart waits while the service stops
+        Assert.False(Button("cmdRestart").Enabled)
         Assert.True(WaitFor(Function() Status = "ACT7 Current Status:  Not Running" AndAlso Button("cmdStartStop").Enabled, 10))
+        Assert.True(WaitFor(Function() Not IsAlive(Pids().Single()), 5))
+    End Sub
+
+    <Fact>
+    Public Sub StopThatEndsAfterTheFormClosesStillFinishes()
+        StartService()
+        ShowFormAndWait()
+        Form.Close()
+        ' The stop worker runs on this thread, so that an error in it fails the test
+        GetType(Form1).GetMethod("StopWorker", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form, Nothing)
         Assert.True(WaitFor(Function() Not IsAlive(Pids().Single()), 5))
     End Sub
 
