@@ -175,7 +175,7 @@ Public Class Form1
                         Dim StartTime As Date = Now
 
                         ' Wait for our service's status to change
-                        Do While SysService.Status <> ServiceProcess.ServiceControllerStatus.Stopped And (TimeSpan.FromTicks((Now.Ticks - StartTime.Ticks)).TotalSeconds) < 30
+                        Do While SysService.Status <> ServiceProcess.ServiceControllerStatus.Stopped And (TimeSpan.FromTicks(Now.Ticks - StartTime.Ticks).TotalSeconds) < 30
                             ' Polling every 100 ms against a 30 second deadline gives at most
                             ' about 300 reloads of the service list. The deadline uses the wall
                             ' clock (Now), so a clock change during the wait shifts it.
@@ -303,7 +303,7 @@ Public Class Form1
                         Dim StartTime As Date = Now
 
                         ' Wait for our service's status to change
-                        Do While SysService.Status <> ServiceProcess.ServiceControllerStatus.Stopped And (TimeSpan.FromTicks((Now.Ticks - StartTime.Ticks)).TotalSeconds) < 30
+                        Do While SysService.Status <> ServiceProcess.ServiceControllerStatus.Stopped And (TimeSpan.FromTicks(Now.Ticks - StartTime.Ticks).TotalSeconds) < 30
                             System.Threading.Thread.Sleep(100)
 
                             ' Refresh our SysService object by re-loading the service list
